@@ -16,7 +16,7 @@ Partial Public Class Cloud
                 .Add("BrandID=" & BrandID)
                 .Add("PartnerID=" & PartnerID)
                 .Add("MachineID=" & MachineID)
-                .Add("PrevMachinaID=" & PrevMachinaID)
+                .Add("PrevMachineID=" & PrevMachinaID)
                 .Add("LangCode=" & LangCode)
                 .Add("LicenseKey=" & LicenseKey)
                 .Add("CustomerNumber=" & CustomerNumber)
@@ -48,7 +48,7 @@ Partial Public Class Cloud
             With uriParams
                 .Add("SchemeGUID=" & schemeGUID)
                 .Add("MachineID=" & MachineID)
-                .Add("PrevMachinaID=" & PrevMachinaID)
+                .Add("PrevMachineID=" & PrevMachinaID)
                 .Add("LangCode=" & LangCode)
                 .Add("AccountGUID=" & AccountGUID)
                 .Add("LicenseKey=" & LicenseKey)

@@ -4,7 +4,7 @@ Imports AutoprovLibs
 Imports AutoprovLibs.PhoneLicensingStructures
 Imports AutoprovLibs.ServerLicense
 Imports AutoprovLibs.v2.Structures
-Imports HelpersObnorelPublic
+Imports HelpersTerziusPublic
 
 Namespace Global.HelpersAutoprov
 Public Class dbSync
@@ -131,7 +131,7 @@ Public Class dbSync
                 syncRequest.TargetServer = targetServerGUID
                 ' Both ends must use the same saltKey. The receiver deserializes with its own
                 ' license saltKey and cannot read a payload built with a different key.
-                Dim requestBytes As Byte() = HelpersObnorelPublic.Data.SerializeObject(syncRequest, True, saltKey)
+                Dim requestBytes As Byte() = HelpersTerziusPublic.Data.SerializeObject(syncRequest, True, saltKey)
                 ' The base URL is joined without a separator, so it must end with "/". For
                 ' example, "X/" becomes "X/services.aspx?sync_lic".
                 Dim targetURL As String = String.Format("{0}services.aspx?sync_lic", targetServerBaseURL)
@@ -181,7 +181,7 @@ Public Class dbSync
                 ' An empty or missing body is reported as No_data_received, separately from any
                 ' connection error.
                 If Not response Is Nothing AndAlso response.Length > 0 Then
-                    Dim syncResponse As Sync.SyncResponse = HelpersObnorelPublic.Data.DeserializeObject(Of Sync.SyncResponse)(response, True, saltKey)
+                    Dim syncResponse As Sync.SyncResponse = HelpersTerziusPublic.Data.DeserializeObject(Of Sync.SyncResponse)(response, True, saltKey)
                     If syncResponse Is Nothing Then
                         result.Errors.Add(New Sync.Error(Sync.ErrorType.Sync_response_is_null, ""))
                     ElseIf syncResponse.Errors.Count > 0 Then
@@ -274,7 +274,7 @@ Public Class dbSync
                     ' ResponseServer is set before deserializing, so a response that fails during
                     ' deserialization still names this server.
                     syncResponse.ResponseServer = xlicense.serverGUID
-                    syncRequest = HelpersObnorelPublic.Data.DeserializeObject(Of Sync.SyncRequest)(data, True, xlicense.saltKey)
+                    syncRequest = HelpersTerziusPublic.Data.DeserializeObject(Of Sync.SyncRequest)(data, True, xlicense.saltKey)
 
                     If syncRequest.TargetServer <> xlicense.serverGUID Then
                         syncResponse.Errors.Add(New Sync.Error(Sync.ErrorType.Target_server_does_not_match, ""))
@@ -333,8 +333,8 @@ Public Class dbSync
         ''' match the one the requester will use to deserialize it.
         ''' </summary>
         Public Shared Sub StreamSyncResponse(syncResponse As Sync.SyncResponse, saltKey As String)
-            Dim data As Byte() = HelpersObnorelPublic.Data.SerializeObject(syncResponse, True, saltKey)
-            HelpersObnorelPublic.HTTP.ResponseBYTE(data, "data.bin", HelpersObnorelPublic.HTTP.ResponseType.Binary, Nothing)
+            Dim data As Byte() = HelpersTerziusPublic.Data.SerializeObject(syncResponse, True, saltKey)
+            HelpersTerziusPublic.HTTP.ResponseBYTE(data, "data.bin", HelpersTerziusPublic.HTTP.ResponseType.Binary, Nothing)
         End Sub
 #End Region
 #Region "license removal"
@@ -352,7 +352,7 @@ Public Class dbSync
                 syncRequest.LicenseGUID = licenseGUID
                 syncRequest.RequestServer = requestServerGUID
                 syncRequest.TargetServer = targetServerGUID
-                Dim requestbytes As Byte() = HelpersObnorelPublic.Data.SerializeObject(syncRequest, True, saltKey)
+                Dim requestbytes As Byte() = HelpersTerziusPublic.Data.SerializeObject(syncRequest, True, saltKey)
                 Dim targetServerURL As String = String.Format("{0}services.aspx?license_removal", targetServerBaseURL)
 
                 System.Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls11 Or Net.SecurityProtocolType.Tls12
@@ -394,7 +394,7 @@ Public Class dbSync
                 ' When the target reports no errors there is nothing more to store, so success
                 ' leaves result.Errors empty.
                 If Not response2 Is Nothing AndAlso response2.Length > 0 Then
-                    Dim syncResponse As Sync.SyncResponse = HelpersObnorelPublic.Data.DeserializeObject(Of Sync.SyncResponse)(response2, True, saltKey)
+                    Dim syncResponse As Sync.SyncResponse = HelpersTerziusPublic.Data.DeserializeObject(Of Sync.SyncResponse)(response2, True, saltKey)
                     If syncResponse Is Nothing Then
                         result.Errors.Add(New Sync.Error(Sync.ErrorType.Sync_response_is_null, ""))
                     ElseIf syncResponse.Errors.Count > 0 Then
@@ -438,7 +438,7 @@ Public Class dbSync
                 Dim syncRequest As Sync.SyncRequest
                 Try
                     syncResponse.ResponseServer = xlicense.serverGUID
-                    syncRequest = HelpersObnorelPublic.Data.DeserializeObject(Of Sync.SyncRequest)(data, True, xlicense.saltKey)
+                    syncRequest = HelpersTerziusPublic.Data.DeserializeObject(Of Sync.SyncRequest)(data, True, xlicense.saltKey)
 
                     If syncRequest.TargetServer <> xlicense.serverGUID Then
                         syncResponse.Errors.Add(New Sync.Error(Sync.ErrorType.Target_server_does_not_match, ""))
@@ -486,7 +486,7 @@ Public Class dbSync
                 syncRequest.SchemeGUID = schemeGUID
                 syncRequest.RequestServer = requestServerGUID
                 syncRequest.TargetServer = targetServerGUID
-                Dim requestbytes As Byte() = HelpersObnorelPublic.Data.SerializeObject(syncRequest, True, saltKey)
+                Dim requestbytes As Byte() = HelpersTerziusPublic.Data.SerializeObject(syncRequest, True, saltKey)
                 Dim targetServerURL As String = String.Format("{0}services.aspx?license_reset", targetServerBaseURL)
 
                 System.Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls11 Or Net.SecurityProtocolType.Tls12
@@ -526,7 +526,7 @@ Public Class dbSync
                     wres.Close()
                 End If
                 If Not response2 Is Nothing AndAlso response2.Length > 0 Then
-                    Dim syncResponse As Sync.SyncResponse = HelpersObnorelPublic.Data.DeserializeObject(Of Sync.SyncResponse)(response2, True, saltKey)
+                    Dim syncResponse As Sync.SyncResponse = HelpersTerziusPublic.Data.DeserializeObject(Of Sync.SyncResponse)(response2, True, saltKey)
                     If syncResponse Is Nothing Then
                         result.Errors.Add(New Sync.Error(Sync.ErrorType.Sync_response_is_null, ""))
                     ElseIf syncResponse.Errors.Count > 0 Then
@@ -569,7 +569,7 @@ Public Class dbSync
                 Dim syncRequest As Sync.SyncRequest
                 Try
                     syncResponse.ResponseServer = xlicense.serverGUID
-                    syncRequest = HelpersObnorelPublic.Data.DeserializeObject(Of Sync.SyncRequest)(data, True, xlicense.saltKey)
+                    syncRequest = HelpersTerziusPublic.Data.DeserializeObject(Of Sync.SyncRequest)(data, True, xlicense.saltKey)
 
                     ' Resets are accepted only for this one scheme GUID. Any other scheme adds an
                     ' error, but the remaining checks still run and add their own errors.
@@ -695,7 +695,7 @@ Public Class dbSync
 
             result.ResponseServer = pServerLicense.serverGUID
             ' Deserialization is not inside a Try here, so a bad payload throws to the caller.
-            syncRequest = HelpersObnorelPublic.Data.DeserializeObject(Of Sync.SyncRequest)(requestData, True, pServerLicense.saltKey)
+            syncRequest = HelpersTerziusPublic.Data.DeserializeObject(Of Sync.SyncRequest)(requestData, True, pServerLicense.saltKey)
 
             If syncRequest.TargetServer <> pServerLicense.serverGUID Then
                 syncResponseError = New Sync.Error(Sync.ErrorType.Target_server_does_not_match, "")
@@ -766,7 +766,7 @@ Public Class dbSync
                 syncRequest.PushObject = pushObject
                 syncRequest.RequestServer = requestServerGUID
                 syncRequest.TargetServer = targetServerGUID
-                Dim requestBytes As Byte() = HelpersObnorelPublic.Data.SerializeObject(syncRequest, True, saltKey)
+                Dim requestBytes As Byte() = HelpersTerziusPublic.Data.SerializeObject(syncRequest, True, saltKey)
 
                 Dim postException As Exception = Nothing
                 Dim response As Byte() = PostData(postException, targetServerBaseURL, requestTimeout, requestBytes)
@@ -777,7 +777,7 @@ Public Class dbSync
                 End If
 
                 If Not response Is Nothing AndAlso response.Length > 0 Then
-                    Dim syncResponse As Sync.SyncResponse = HelpersObnorelPublic.Data.DeserializeObject(Of Sync.SyncResponse)(response, True, saltKey)
+                    Dim syncResponse As Sync.SyncResponse = HelpersTerziusPublic.Data.DeserializeObject(Of Sync.SyncResponse)(response, True, saltKey)
                     If syncResponse Is Nothing Then
                         result.Errors.Add(New Sync.Error(Sync.ErrorType.Sync_response_is_null, ""))
                     ElseIf syncResponse.Errors.Count > 0 Then
