@@ -41,19 +41,29 @@ Namespace Global.HelpersAutoprov
     ''' </summary>
     Public Class DB
 
+        Private Shared pConnectionString As String
+
+        'Read once: System.Web's configuration may stand in for the application's config later on
+        Private Shared ReadOnly Property ConnectionString As String
+            Get
+                If pConnectionString Is Nothing Then pConnectionString = ConfigurationManager.ConnectionStrings("Autoprov").ConnectionString
+                Return pConnectionString
+            End Get
+        End Property
+
         Public Shared Function GetTableName(table As AutoprovConsts.dbTables) As String
             Return [Enum].GetName(GetType(AutoprovConsts.dbTables), table)
         End Function
 
         Friend Shared Function Execute(sql As String, ParamArray values() As Object) As Integer
-            Using cn As New SqliteConnection(ConfigurationManager.ConnectionStrings("Autoprov").ConnectionString)
+            Using cn As New SqliteConnection(ConnectionString)
                 cn.Open()
                 Return CreateCommand(cn, sql, values).ExecuteNonQuery()
             End Using
         End Function
 
         Friend Shared Function Read(sql As String, ParamArray values() As Object) As DataTable
-            Using cn As New SqliteConnection(ConfigurationManager.ConnectionStrings("Autoprov").ConnectionString)
+            Using cn As New SqliteConnection(ConnectionString)
                 cn.Open()
                 Dim table As New DataTable
                 Using reader = CreateCommand(cn, sql, values).ExecuteReader()

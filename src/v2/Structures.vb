@@ -138,8 +138,9 @@ Namespace Global.AutoprovLibs.v2
     ''' </summary>
     Public Class Config
 
+        Private Shared ReadOnly Property path As String = ConfigurationManager.AppSettings("ConfigFile")
+
         Public Shared Function GetConfig(reload As Boolean, debugLevel As Integer) As Structures.Config
-            Dim path As String = ConfigurationManager.AppSettings("ConfigFile")
             If Not String.IsNullOrEmpty(path) AndAlso IO.File.Exists(path) Then
                 Using stream = IO.File.OpenRead(path)
                     Return New XmlSerializer(GetType(Structures.Config)).Deserialize(stream)
@@ -152,7 +153,7 @@ Namespace Global.AutoprovLibs.v2
 
         Public Shared Function SaveConfig(config As Structures.Config) As Boolean
             Try
-                Using stream = IO.File.Create(ConfigurationManager.AppSettings("ConfigFile"))
+                Using stream = IO.File.Create(path)
                     Dim serializer As New XmlSerializer(GetType(Structures.Config))
                     serializer.Serialize(stream, config)
                 End Using
