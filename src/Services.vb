@@ -37,6 +37,7 @@ Partial Public Class Cloud
                 .Code = Cloud.Exception.ExceptionCode.Unknown_request_type
             })
                 Response_XML(GLOBAL_LOG, exceptions, requestType, New Cloud.IncomingParams.Licensing, Nothing, False, Cloud.Enums.LicenseLevelOfProduct.NotSet)
+                Return
 
             ElseIf requestType = Cloud.Enums.RequestType.CheckLicense_MIAPhone Then
 

@@ -224,6 +224,7 @@ Namespace HelpersTerziusPublic
         Public Shared Sub ResponseBYTE(bytes As Byte(), fileName As String, type As ResponseType, enc As Encoding)
             Dim response As HttpResponse = HttpContext.Current.Response
             response.Clear()
+            response.ClearHeaders()
             response.ContentType = "application/octet-stream"
             If enc IsNot Nothing Then response.ContentEncoding = enc
             Dim disposition As String = If(type = ResponseType.AttachmentDownload, "attachment", "inline")

@@ -10,8 +10,8 @@ Public Class LicensingServiceTests
 
     <Fact>
     Public Sub UnknownOrMissingRequestTypeAnswers1001()
-        Assert.Contains(1001, ExceptionCodes(Licensing(5, Fields)))
-        Assert.Contains(1001, ExceptionCodes(Licensing(0, Fields)))
+        Assert.Equal({1001}, ExceptionCodes(Licensing(5, Fields)))
+        Assert.Equal({1001}, ExceptionCodes(Licensing(0, Fields)))
     End Sub
 
     <Fact>
