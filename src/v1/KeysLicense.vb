@@ -7,12 +7,10 @@ Namespace Global.AutoprovLibs.v1
     ''' </summary>
     Public Class KeysLicense
 
-        Private ReadOnly pTrialDays As Integer
         Private ReadOnly pSeed As String
         Private ReadOnly pTbKeys As String
 
         Public Sub New(trialDays As Integer, seed As String, tbKeys As String, tbPhoneIds As String, tbParams As String)
-            pTrialDays = trialDays
             pSeed = seed
             pTbKeys = tbKeys
         End Sub

@@ -1,6 +1,7 @@
 Imports Sandbox.MiaProvisioing
 
 Public Class BuildXmlTests
+    Inherits TestServer
 
     Private Shared Function DecryptedParams(answer As XmlDocument, section As String) As Dictionary(Of String, String)
         Dim encrypted = answer.SelectSingleNode("/root/provisioning/encryptedprovisioningdata").InnerText
@@ -58,6 +59,24 @@ Public Class BuildXmlTests
         Dim exception = CType(doc.SelectSingleNode("/root/provisioning/exceptions/exception"), XmlElement)
         Assert.Equal("9999", exception.GetAttribute("code"))
         Assert.Equal("External_exception", exception.GetAttribute("message"))
+    End Sub
+
+    <Fact>
+    Public Sub LicenseAnswerCarriesTheSqlOfItsLicenseState()
+        AddScheme(SchemeGUID)
+        For Each kind In {"Real", "RealTrial", "EndedTrial"}
+            Exec("INSERT INTO profile_params (scheme_guid, name, value) VALUES (@p0, @p1, @p2)", SchemeGUID, "\CompilerValue\MiaSDK\ParamsFor" & kind & "Licenses", "<f table=""t1"">" & kind & "</f>")
+        Next
+        Dim requestData As New Cloud.IncomingParams.Licensing With {.SchemeGUID = SchemeGUID, .MachineID = "m1"}
+        Dim sqlOf = Function(license As Cloud.Response_Licensing.License)
+                        Dim doc As XmlDocument = Cloud.Tools.BuildXML(False, Nothing, Cloud.Enums.RequestType.CheckLicense, requestData, license, False, Cloud.Enums.LicenseLevelOfProduct.NotSet, Cloud.Enums.XmlOutputFormat.XMLDocument)
+                        Return LicenseParams(doc)("SQL")
+                    End Function
+
+        Assert.Equal("Real", sqlOf(New Cloud.Response_Licensing.License With {.SchemeGUID = SchemeGUID, .IsActive = True, .Registered = True}))
+        Assert.Equal("RealTrial", sqlOf(New Cloud.Response_Licensing.License With {.SchemeGUID = SchemeGUID, .IsActive = True, .IsTrial = True, .Registered = True, .ValidUntil = Now.AddDays(3)}))
+        Assert.Equal("EndedTrial", sqlOf(New Cloud.Response_Licensing.License With {.SchemeGUID = SchemeGUID, .IsActive = True, .IsTrial = True, .Registered = True, .ValidUntil = Now.AddDays(-1)}))
+        Assert.Equal("EndedTrial", sqlOf(New Cloud.Response_Licensing.License With {.SchemeGUID = SchemeGUID, .IsActive = True}))
     End Sub
 
 End Class

@@ -32,24 +32,21 @@ Public MustInherit Class TestServer
     End Sub
 
     Public Shared Function Exec(sql As String, ParamArray values() As Object) As Integer
-        Using cn As New SqliteConnection(connectionString)
-            cn.Open()
-            Dim cmd As New SqliteCommand(sql, cn)
-            For i = 0 To values.Length - 1
-                cmd.Parameters.AddWithValue("@p" & i, values(i))
-            Next
-            Return cmd.ExecuteNonQuery()
-        End Using
+        Return Run(sql, values, Function(cmd) cmd.ExecuteNonQuery())
     End Function
 
     Public Shared Function Scalar(sql As String, ParamArray values() As Object) As Object
+        Return Run(sql, values, Function(cmd) cmd.ExecuteScalar())
+    End Function
+
+    Private Shared Function Run(Of T)(sql As String, values() As Object, execute As Func(Of SqliteCommand, T)) As T
         Using cn As New SqliteConnection(connectionString)
             cn.Open()
             Dim cmd As New SqliteCommand(sql, cn)
             For i = 0 To values.Length - 1
                 cmd.Parameters.AddWithValue("@p" & i, values(i))
             Next
-            Return cmd.ExecuteScalar()
+            Return execute(cmd)
         End Using
     End Function
 
