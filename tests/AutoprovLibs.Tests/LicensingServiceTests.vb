@@ -113,6 +113,24 @@ Public Class LicensingServiceTests
     End Sub
 
     <Fact>
+    Public Sub CheckLicenseRefusals()
+        AddScheme(SchemeGUID)
+        AddLicense("other", "0DD", customerNumber:="999")
+        AddLicense("deleted", "DE1")
+        Exec("UPDATE ninja_keys_license_codes SET deleted = 1 WHERE guid = 'deleted'")
+        AddLicense("inactive", "1AC", active:=False)
+        AddLicense("expired", "E4B", validUntil:=Today.AddDays(-2))
+
+        Assert.Equal({3051}, ExceptionCodes(Licensing(6061, Fields & "ABCDEF", Primary)))
+        Assert.Equal({3071}, ExceptionCodes(Licensing(6061, Fields & "0DD", Primary)))
+        Assert.Equal({3053}, ExceptionCodes(Licensing(6061, Fields & "DE1", Primary)))
+        Assert.Equal({3055}, ExceptionCodes(Licensing(6061, Fields & "1AC", Primary)))
+        Dim expired = Licensing(6061, Fields & "E4B", Primary)
+        Assert.Equal({3057}, ExceptionCodes(expired))
+        Assert.Equal("xxx_basic", LicenseParams(expired)("LicenseLevelOfProduct"))
+    End Sub
+
+    <Fact>
     Public Sub CheckLicenseBasicMakesATrialKeyAndFindsItAgain()
         AddScheme(SchemeGUID, trialDays:=10)
 
