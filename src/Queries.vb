@@ -54,6 +54,14 @@ Public Class Queries
         Return If(IsDBNull(value), New Date(1899, 12, 31), CDate(value))
     End Function
 
+    ''' <summary>
+    ''' Adds the phone ID to the license of the key; the number of rows added.
+    ''' </summary>
+    Private Shared Function AddPhoneId(phoneIdGUID As String, phoneId As String, status As Integer, licenseKey As String) As Integer
+        Return DB.Execute("INSERT INTO " & tbPhoneIds & " (guid, license_guid, phone_id, phone_status, changed_on) SELECT @p0, guid, @p1, @p2, @p3 FROM " & tbCodes & " WHERE license_key = @p4 COLLATE NOCASE",
+                          phoneIdGUID, phoneId, status, Now, licenseKey)
+    End Function
+
     Friend Shared Function NewGUID() As String
         Return Guid.NewGuid().ToString("N")
     End Function
@@ -110,8 +118,7 @@ Public Class Queries
         ''' </summary>
         Private Shared Function SetPhoneStatus(licenseCodePhoneIdGUID As String, licenseKey As String, machineID As String, status As Structures.LicenseCodePhoneId.PhoneStatuses, stampChange As Boolean) As Boolean
             If String.IsNullOrEmpty(licenseCodePhoneIdGUID) Then
-                Return DB.Execute("INSERT INTO " & tbPhoneIds & " (guid, license_guid, phone_id, phone_status, changed_on) SELECT @p0, guid, @p1, @p2, @p3 FROM " & tbCodes & " WHERE license_key = @p4 COLLATE NOCASE",
-                                  NewGUID(), machineID, CInt(status), Now, licenseKey) = 1
+                Return AddPhoneId(NewGUID(), machineID, status, licenseKey) = 1
             End If
             Return DB.Execute("UPDATE " & tbPhoneIds & " SET phone_status = @p1" & If(stampChange, ", changed_on = @p2", "") & " WHERE guid = @p0", licenseCodePhoneIdGUID, CInt(status), Now) = 1
         End Function
@@ -235,8 +242,7 @@ Public Class Queries
             Dim updated = DB.Execute("UPDATE " & tbPhoneIds & " SET phone_id = @p1, phone_status = @p2, changed_on = @p3 WHERE guid = @p0",
                                      pushObject.PhoneIdGUID, pushObject.PhoneId, pushObject.PhoneStatus, Now)
             If updated = 0 Then
-                updated = DB.Execute("INSERT INTO " & tbPhoneIds & " (guid, license_guid, phone_id, phone_status, changed_on) SELECT @p0, guid, @p1, @p2, @p3 FROM " & tbCodes & " WHERE license_key = @p4 COLLATE NOCASE",
-                                     pushObject.PhoneIdGUID, pushObject.PhoneId, pushObject.PhoneStatus, Now, pushObject.LicenseKey)
+                updated = AddPhoneId(pushObject.PhoneIdGUID, pushObject.PhoneId, pushObject.PhoneStatus, pushObject.LicenseKey)
             End If
             Return New SyncStructures.SyncResponse With {.LicenseCodePhoneIdUpdated = updated > 0}
         End Function

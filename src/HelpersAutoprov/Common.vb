@@ -91,10 +91,7 @@ Namespace Global.HelpersAutoprov
         Public Shared Function GetProfile(schemeGUID As String) As AutoprovLibs.v2.Structures.AutoprovProfile
             If DB.Read("SELECT scheme_guid FROM profiles WHERE scheme_guid = @p0", schemeGUID).Rows.Count = 0 Then Return Nothing
 
-            Dim profile As New AutoprovLibs.v2.Structures.AutoprovProfile
-            For Each row As DataRow In DB.Read("SELECT name, value FROM profile_params WHERE scheme_guid = @p0", schemeGUID).Rows
-                profile.AprParams.Add(New PhoneParams.AprParam With {.Name = row("name"), .Value = If(IsDBNull(row("value")), "", row("value"))})
-            Next
+            Dim profile As New AutoprovLibs.v2.Structures.AutoprovProfile With {.AprParams = GetParams(schemeGUID)}
 
             Dim schemes = DB.Read("SELECT guid, active, valid_until, trial_days FROM schemes WHERE guid = @p0", schemeGUID)
             If schemes.Rows.Count > 0 Then
@@ -106,6 +103,17 @@ Namespace Global.HelpersAutoprov
                 End With
             End If
             Return profile
+        End Function
+
+        ''' <summary>
+        ''' The parameter values stored for the scheme's profile.
+        ''' </summary>
+        Friend Shared Function GetParams(schemeGUID As String) As List(Of PhoneParams.AprParam)
+            Dim params As New List(Of PhoneParams.AprParam)
+            For Each row As DataRow In DB.Read("SELECT name, value FROM profile_params WHERE scheme_guid = @p0", schemeGUID).Rows
+                params.Add(New PhoneParams.AprParam With {.Name = row("name"), .Value = If(IsDBNull(row("value")), "", row("value"))})
+            Next
+            Return params
         End Function
 
     End Class

@@ -175,8 +175,8 @@ Namespace Global.AutoprovLibs.v2
 
         Public Shared Function GetParams(schemeGUID As String, accountGUID As String) As libParams
             Dim result As New libParams
-            For Each row As DataRow In HelpersAutoprov.DB.Read("SELECT name, value FROM profile_params WHERE scheme_guid = @p0", schemeGUID).Rows
-                result.Values(row("name")) = If(IsDBNull(row("value")), "", row("value"))
+            For Each param In HelpersAutoprov.Profiles.GetParams(schemeGUID)
+                result.Values(param.Name) = param.Value
             Next
             For Each row As DataRow In HelpersAutoprov.DB.Read("SELECT group_id, param_name, bit_pattern FROM param_definitions").Rows
                 Dim groupId As String = row("group_id")
