@@ -149,10 +149,10 @@ Public Class dbSync
                     ' becomes 30000. Zero or a negative value keeps the WebRequest default.
                     wreq.Timeout = requestTimeout * 1000
                 End If
-                Dim myOutputStream As System.IO.Stream = wreq.GetRequestStream()
-                myOutputStream.Write(requestBytes, 0, requestBytes.Length)
-                myOutputStream.Flush()
-                myOutputStream.Close()
+                Using myOutputStream As System.IO.Stream = wreq.GetRequestStream()
+                    myOutputStream.Write(requestBytes, 0, requestBytes.Length)
+                    myOutputStream.Flush()
+                End Using
                 Dim response As Byte() = Nothing
                 ' This is taken after the request body is sent, and it becomes the next stored
                 ' TimeStamp. A later run then starts from this moment minus the timer interval.
@@ -169,13 +169,14 @@ Public Class dbSync
                 ' wres stays Nothing when GetResponse failed, and that failure was already
                 ' recorded above.
                 If Not wres Is Nothing Then
-                    Dim myResponseStream As System.IO.Stream = wres.GetResponseStream()
-                    Dim myReader As New System.IO.BinaryReader(myResponseStream)
-                    Dim myLength As Integer = Convert.ToInt32(wres.ContentLength)
-                    response = myReader.ReadBytes(myLength)
-                    myReader.Close()
-                    myResponseStream.Close()
-                    wres.Close()
+                    Using wres
+                        Dim myResponseStream As System.IO.Stream = wres.GetResponseStream()
+                        Dim myReader As New System.IO.BinaryReader(myResponseStream)
+                        Dim myLength As Integer = Convert.ToInt32(wres.ContentLength)
+                        response = myReader.ReadBytes(myLength)
+                        myReader.Close()
+                        myResponseStream.Close()
+                    End Using
                 End If
 
                 ' An empty or missing body is reported as No_data_received, separately from any
@@ -214,10 +215,10 @@ Public Class dbSync
                         result.CountLicenseCodesPhoneIDsDeletes = counterLicenseCodesPhoneIDsDeletes
                         result.CountUpdateErrors = counterTotalUpdates
 
-                        ' Only a global sync, with no license key, moves the stored timestamp
-                        ' forward. A single-license sync must leave it alone, or the next global
-                        ' run would skip changes.
-                        If String.IsNullOrEmpty(licenseKey) Then
+                        ' Only a global sync, with no license key and no failed save, moves the
+                        ' stored timestamp forward. A single-license sync or a failed save must
+                        ' leave it alone, or the next global run would skip changes.
+                        If String.IsNullOrEmpty(licenseKey) AndAlso counterTotalUpdates = 0 Then
                             'only update last time when even perfomed as a global sync
                             Dim syncServer As v2.Structures.Config.ServerSync = config.ServerSyncs.Find(Function(x) x.Type = v2.Enums.ServerSyncType.Phone_licences)
                             If syncServer Is Nothing Then
@@ -239,6 +240,7 @@ Public Class dbSync
                     result.Errors.Add(New Sync.Error(Sync.ErrorType.No_data_received, ""))
                 End If
             Catch ex As Exception
+                result.Errors.Add(New Sync.Error(Sync.ErrorType.Exception, ex.Message))
             End Try
             Return result
         End Function
@@ -356,10 +358,6 @@ Public Class dbSync
                 Dim targetServerURL As String = String.Format("{0}services.aspx?license_removal", targetServerBaseURL)
 
                 System.Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls11 Or Net.SecurityProtocolType.Tls12
-                Dim WC As New System.Net.WebClient()
-
-                Dim response As Byte() = WC.UploadData(targetServerURL, "POST", requestbytes)
-
                 Dim wreq As System.Net.WebRequest = System.Net.WebRequest.Create(targetServerURL)
                 wreq.Method = "POST"
                 wreq.ContentType = "application/octet-stream"
@@ -367,10 +365,10 @@ Public Class dbSync
                 If requestTimeout > 0 Then
                     wreq.Timeout = requestTimeout * 1000
                 End If
-                Dim myOutputStream As System.IO.Stream = wreq.GetRequestStream()
-                myOutputStream.Write(requestbytes, 0, requestbytes.Length)
-                myOutputStream.Flush()
-                myOutputStream.Close()
+                Using myOutputStream As System.IO.Stream = wreq.GetRequestStream()
+                    myOutputStream.Write(requestbytes, 0, requestbytes.Length)
+                    myOutputStream.Flush()
+                End Using
 
                 Dim timeStampLastRunUpdate As DateTime = Now
                 Dim wres As System.Net.WebResponse = Nothing
@@ -383,13 +381,14 @@ Public Class dbSync
                 End Try
 
                 If Not wres Is Nothing Then
-                    Dim myResponseStream As System.IO.Stream = wres.GetResponseStream()
-                    Dim myReader As New System.IO.BinaryReader(myResponseStream)
-                    Dim myLength As Integer = Convert.ToInt32(wres.ContentLength)
-                    response2 = myReader.ReadBytes(myLength)
-                    myReader.Close()
-                    myResponseStream.Close()
-                    wres.Close()
+                    Using wres
+                        Dim myResponseStream As System.IO.Stream = wres.GetResponseStream()
+                        Dim myReader As New System.IO.BinaryReader(myResponseStream)
+                        Dim myLength As Integer = Convert.ToInt32(wres.ContentLength)
+                        response2 = myReader.ReadBytes(myLength)
+                        myReader.Close()
+                        myResponseStream.Close()
+                    End Using
                 End If
                 ' When the target reports no errors there is nothing more to store, so success
                 ' leaves result.Errors empty.
@@ -407,6 +406,7 @@ Public Class dbSync
                 End If
             Catch ex As Exception
                 dbSync.Log.WriteSyncErrorLog(Nothing, ex)
+                result.Errors.Add(New Sync.Error(Sync.ErrorType.Exception, ex.Message))
             End Try
             Return result
         End Function
@@ -490,10 +490,6 @@ Public Class dbSync
                 Dim targetServerURL As String = String.Format("{0}services.aspx?license_reset", targetServerBaseURL)
 
                 System.Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls11 Or Net.SecurityProtocolType.Tls12
-                Dim WC As New System.Net.WebClient()
-
-                Dim response As Byte() = WC.UploadData(targetServerURL, "POST", requestbytes)
-
                 Dim wreq As System.Net.WebRequest = System.Net.WebRequest.Create(targetServerURL)
                 wreq.Method = "POST"
                 wreq.ContentType = "application/octet-stream"
@@ -501,10 +497,10 @@ Public Class dbSync
                 If requestTimeout > 0 Then
                     wreq.Timeout = requestTimeout * 1000
                 End If
-                Dim myOutputStream As System.IO.Stream = wreq.GetRequestStream()
-                myOutputStream.Write(requestbytes, 0, requestbytes.Length)
-                myOutputStream.Flush()
-                myOutputStream.Close()
+                Using myOutputStream As System.IO.Stream = wreq.GetRequestStream()
+                    myOutputStream.Write(requestbytes, 0, requestbytes.Length)
+                    myOutputStream.Flush()
+                End Using
 
                 Dim timeStampLastRunUpdate As DateTime = Now
                 Dim wres As System.Net.WebResponse = Nothing
@@ -517,13 +513,14 @@ Public Class dbSync
                 End Try
 
                 If Not wres Is Nothing Then
-                    Dim myResponseStream As System.IO.Stream = wres.GetResponseStream()
-                    Dim myReader As New System.IO.BinaryReader(myResponseStream)
-                    Dim myLength As Integer = Convert.ToInt32(wres.ContentLength)
-                    response2 = myReader.ReadBytes(myLength)
-                    myReader.Close()
-                    myResponseStream.Close()
-                    wres.Close()
+                    Using wres
+                        Dim myResponseStream As System.IO.Stream = wres.GetResponseStream()
+                        Dim myReader As New System.IO.BinaryReader(myResponseStream)
+                        Dim myLength As Integer = Convert.ToInt32(wres.ContentLength)
+                        response2 = myReader.ReadBytes(myLength)
+                        myReader.Close()
+                        myResponseStream.Close()
+                    End Using
                 End If
                 If Not response2 Is Nothing AndAlso response2.Length > 0 Then
                     Dim syncResponse As Sync.SyncResponse = HelpersTerziusPublic.Data.DeserializeObject(Of Sync.SyncResponse)(response2, True, saltKey)
@@ -538,6 +535,7 @@ Public Class dbSync
                 End If
             Catch ex As Exception
                 dbSync.Log.WriteSyncErrorLog(Nothing, ex)
+                result.Errors.Add(New Sync.Error(Sync.ErrorType.Exception, ex.Message))
             End Try
             Return result
         End Function
@@ -634,10 +632,10 @@ Public Class dbSync
             If requestTimeout > 0 Then
                 wreq.Timeout = requestTimeout * 1000
             End If
-            Dim myOutputStream As System.IO.Stream = wreq.GetRequestStream()
-            myOutputStream.Write(requestBytes, 0, requestBytes.Length)
-            myOutputStream.Flush()
-            myOutputStream.Close()
+            Using myOutputStream As System.IO.Stream = wreq.GetRequestStream()
+                myOutputStream.Write(requestBytes, 0, requestBytes.Length)
+                myOutputStream.Flush()
+            End Using
 
             Dim timeStampLastRunUpdate As DateTime = Now
             Dim response As Byte() = Nothing
@@ -651,13 +649,14 @@ Public Class dbSync
             End Try
 
             If Not wres Is Nothing Then
-                Dim myResponseStream As System.IO.Stream = wres.GetResponseStream()
-                Dim myReader As New System.IO.BinaryReader(myResponseStream)
-                Dim myLength As Integer = Convert.ToInt32(wres.ContentLength)
-                response = myReader.ReadBytes(myLength)
-                myReader.Close()
-                myResponseStream.Close()
-                wres.Close()
+                Using wres
+                    Dim myResponseStream As System.IO.Stream = wres.GetResponseStream()
+                    Dim myReader As New System.IO.BinaryReader(myResponseStream)
+                    Dim myLength As Integer = Convert.ToInt32(wres.ContentLength)
+                    response = myReader.ReadBytes(myLength)
+                    myReader.Close()
+                    myResponseStream.Close()
+                End Using
             End If
             Return response
         End Function
@@ -733,8 +732,8 @@ Public Class dbSync
 
         End Sub
         ''' <summary>
-        ''' This pushes one license or phone ID change to the partner server. It returns an empty
-        ''' result when there is no partner.
+        ''' This pushes one license or phone ID change to the partner server, and a fallback to each
+        ''' of its enabled primaries. It returns an empty result when there is no partner.
         ''' </summary>
         Public Shared Function SendSyncPushOneLicenseOrPhoneID(pServerLicense As AutoprovLibs.ServerLicense.Lic, config As v2.Structures.Config, requestTimeout As Integer, pushObject As Sync.SyncRequest.clsPushObject, requestType As Enums.Sync.RequestType) As Sync.SyncResult
             Dim result As New Sync.SyncResult
@@ -748,52 +747,57 @@ Public Class dbSync
             Dim requestServerGUID As String = String.Empty
             Dim targetServerGUID As String = String.Empty
             Dim targetServerBaseURL As String = String.Empty
+            ' GUID and base URL of each server the change goes to
+            Dim targetServers As New List(Of Tuple(Of String, String))
             If pServerLicense.serverType = AutoprovLibs.ServerLicense.Enums.ServerType.Primary Then
                 requestServerGUID = pServerLicense.serverGUID
-                targetServerGUID = pServerLicense.fallbackServerGUID
-                targetServerBaseURL = pServerLicense.fallbackAutoprovURL
+                targetServers.Add(Tuple.Create(pServerLicense.fallbackServerGUID, pServerLicense.fallbackAutoprovURL))
             ElseIf pServerLicense.serverType = AutoprovLibs.ServerLicense.Enums.ServerType.Fallback Then
                 requestServerGUID = pServerLicense.serverGUID
                 For Each server As LicPrimaryServer In pServerLicense.PrimaryServers.FindAll(Function(x) x.Enabled = True)
-                    targetServerGUID = server.ServerGUID
-                    targetServerBaseURL = server.AutoprovURL
+                    targetServers.Add(Tuple.Create(server.ServerGUID, server.AutoprovURL))
                 Next
             End If
 
-            Try
-                Dim syncRequest As New Sync.SyncRequest
-                syncRequest.RequestType = requestType
-                syncRequest.PushObject = pushObject
-                syncRequest.RequestServer = requestServerGUID
-                syncRequest.TargetServer = targetServerGUID
-                Dim requestBytes As Byte() = HelpersTerziusPublic.Data.SerializeObject(syncRequest, True, saltKey)
+            For Each targetServer In targetServers
+                targetServerGUID = targetServer.Item1
+                targetServerBaseURL = targetServer.Item2
+                Try
+                    Dim syncRequest As New Sync.SyncRequest
+                    syncRequest.RequestType = requestType
+                    syncRequest.PushObject = pushObject
+                    syncRequest.RequestServer = requestServerGUID
+                    syncRequest.TargetServer = targetServerGUID
+                    Dim requestBytes As Byte() = HelpersTerziusPublic.Data.SerializeObject(syncRequest, True, saltKey)
 
-                Dim postException As Exception = Nothing
-                Dim response As Byte() = PostData(postException, targetServerBaseURL, requestTimeout, requestBytes)
-                ' A connection error also leaves response empty, so the result then holds both
-                ' this error and No_data_received.
-                If Not postException Is Nothing Then
-                    result.Errors.Add(New Sync.Error(Sync.ErrorType.Exception, postException.Message))
-                End If
-
-                If Not response Is Nothing AndAlso response.Length > 0 Then
-                    Dim syncResponse As Sync.SyncResponse = HelpersTerziusPublic.Data.DeserializeObject(Of Sync.SyncResponse)(response, True, saltKey)
-                    If syncResponse Is Nothing Then
-                        result.Errors.Add(New Sync.Error(Sync.ErrorType.Sync_response_is_null, ""))
-                    ElseIf syncResponse.Errors.Count > 0 Then
-                        result.Errors = syncResponse.Errors
-                    Else
-                        ' These three flags are copied only when the target reported no errors.
-                        ' Otherwise they keep their defaults.
-                        result.LicenseUpdated = syncResponse.LicenseUpdated
-                        result.LicenseCodePhoneIdUpdated = syncResponse.LicenseCodePhoneIdUpdated
-                        result.LicenseCodePhoneIdDeleted = syncResponse.LicenseCodePhoneIdDeleted
+                    Dim postException As Exception = Nothing
+                    Dim response As Byte() = PostData(postException, targetServerBaseURL, requestTimeout, requestBytes)
+                    ' A connection error also leaves response empty, so the result then holds both
+                    ' this error and No_data_received.
+                    If Not postException Is Nothing Then
+                        result.Errors.Add(New Sync.Error(Sync.ErrorType.Exception, postException.Message))
                     End If
-                Else
-                    result.Errors.Add(New Sync.Error(Sync.ErrorType.No_data_received, ""))
-                End If
-            Catch ex As Exception
-            End Try
+
+                    If Not response Is Nothing AndAlso response.Length > 0 Then
+                        Dim syncResponse As Sync.SyncResponse = HelpersTerziusPublic.Data.DeserializeObject(Of Sync.SyncResponse)(response, True, saltKey)
+                        If syncResponse Is Nothing Then
+                            result.Errors.Add(New Sync.Error(Sync.ErrorType.Sync_response_is_null, ""))
+                        ElseIf syncResponse.Errors.Count > 0 Then
+                            result.Errors.AddRange(syncResponse.Errors)
+                        Else
+                            ' These three flags are copied only when the target reported no errors.
+                            ' Otherwise they keep their defaults.
+                            result.LicenseUpdated = syncResponse.LicenseUpdated
+                            result.LicenseCodePhoneIdUpdated = syncResponse.LicenseCodePhoneIdUpdated
+                            result.LicenseCodePhoneIdDeleted = syncResponse.LicenseCodePhoneIdDeleted
+                        End If
+                    Else
+                        result.Errors.Add(New Sync.Error(Sync.ErrorType.No_data_received, ""))
+                    End If
+                Catch ex As Exception
+                    result.Errors.Add(New Sync.Error(Sync.ErrorType.Exception, ex.Message))
+                End Try
+            Next
             Return result
         End Function
 #End Region

@@ -99,12 +99,40 @@ Public Class LicenseSyncTests
     End Sub
 
     <Fact>
+    Public Sub AFallbackPushesToEachEnabledPrimary()
+        AddLicense("lic1", "AAA1")
+        Dim secondLicense = Primary()
+        secondLicense.serverGUID = "P2"
+        Using first As New SyncServer(Primary()), second As New SyncServer(secondLicense)
+            Dim fallbackLicense = Fallback(New LicPrimaryServer With {.ServerGUID = "P", .AutoprovURL = first.BaseURL, .Enabled = True},
+                                           New LicPrimaryServer With {.ServerGUID = "P2", .AutoprovURL = second.BaseURL, .Enabled = True})
+            Dim result = HelpersAutoprov.dbSync.PhoneLicensing.SendSyncPushOneLicenseOrPhoneID(fallbackLicense, Nothing, 10, New Sync.SyncRequest.clsPushObject With {.LicenseKey = "AAA1", .IsActive = False}, RequestType.SendLicenseKeyIsActive)
+            Assert.Empty(result.Errors)
+            Assert.True(result.LicenseUpdated)
+            Assert.Equal({1, 1}, {first.Requests, second.Requests})
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SendersReportAnUnreachablePartner()
+        Dim unreachable As String
+        Using gone As New SyncServer(Nothing)
+            unreachable = gone.BaseURL
+        End Using
+        Dim pulled = HelpersAutoprov.dbSync.PhoneLicensing.SendSyncRequest(Nothing, 10, False, "P", "F", RequestType.SendOneLicenseSyncRequest, Now, "AAA1", "salt", unreachable)
+        Assert.Equal({Sync.ErrorType.Exception}, Errors(pulled))
+        Dim pushed = HelpersAutoprov.dbSync.PhoneLicensing.SendSyncPushOneLicenseOrPhoneID(Primary(unreachable), Nothing, 10, New Sync.SyncRequest.clsPushObject With {.LicenseKey = "AAA1"}, RequestType.SendLicenseKeyIsActive)
+        Assert.Equal({Sync.ErrorType.Exception}, Errors(pushed))
+    End Sub
+
+    <Fact>
     Public Sub LicenseRemovalOnFallbackOnly()
         AddLicense("lic1", "AAA1")
         AddPhone("lic1", "m1")
         Using receiver As New SyncServer(Primary())
             Dim refused = HelpersAutoprov.dbSync.PhoneLicensing.SendLicenseRemovalToFallback(10, "F", "P", "lic1", "AAA1", "salt", receiver.BaseURL)
             Assert.Contains(Sync.ErrorType.License_removal_request_not_allowd_on_primary_server, Errors(refused))
+            Assert.Equal(1, receiver.Requests)
             Assert.Equal(1L, Scalar("SELECT COUNT(*) FROM ninja_keys_license_codes"))
 
             receiver.License = Fallback(PrimaryP)
@@ -122,6 +150,7 @@ Public Class LicenseSyncTests
         Using fallbackServer As New SyncServer(Fallback(PrimaryP))
             Dim refused = HelpersAutoprov.dbSync.PhoneLicensing.SendLicenseReset(10, "P", "F", "another", "AAA1", "salt", fallbackServer.BaseURL)
             Assert.Equal({Sync.ErrorType.Request_type_not_allowed_for_this_scheme}, Errors(refused))
+            Assert.Equal(1, fallbackServer.Requests)
             Assert.Equal(1L, Scalar("SELECT COUNT(*) FROM ninja_keys_license_codes_phoneids"))
 
             Assert.Empty(HelpersAutoprov.dbSync.PhoneLicensing.SendLicenseReset(10, "P", "F", SchemeGUID, "AAA1", "salt", fallbackServer.BaseURL).Errors)

@@ -10,6 +10,7 @@ Public Class SyncServer
     Private ReadOnly listener As New HttpListener
     Public ReadOnly Property BaseURL As String
     Public Property License As AutoprovLibs.ServerLicense.Lic
+    Public Property Requests As Integer
 
     Public Sub New(license As AutoprovLibs.ServerLicense.Lic)
         Me.License = license
@@ -31,6 +32,7 @@ Public Class SyncServer
             Catch ex As Exception
                 Return
             End Try
+            Requests += 1
             Dim body As New IO.MemoryStream
             http.Request.InputStream.CopyTo(body)
             Dim request As New TestServer.WorkerRequest("services.aspx", http.Request.Url.Query.TrimStart("?"c), body.ToArray())
