@@ -35,7 +35,7 @@ Partial Public Class Cloud
                 Return Convert.FromBase64String(inString)
             Catch ex As System.Exception
             End Try
-            Return New Byte(0) {}
+            Return Nothing
         End Function
 
         Private Shared Function ToBase64(inBytes As Byte()) As String
@@ -70,7 +70,7 @@ Partial Public Class Cloud
                 If inString Is Nothing Then
                     inString = String.Empty
                 End If
-                Return AESEncrypt(System.Text.Encoding.ASCII.GetBytes(inString), key)
+                Return AESEncrypt(System.Text.Encoding.UTF8.GetBytes(inString), key)
             End Function
 
             Public Shared Function String2String(inString As String, key As String) As String
@@ -78,14 +78,16 @@ Partial Public Class Cloud
             End Function
 
             Private Shared Function AESEncrypt(inBytes As Byte(), key As String) As Byte()
-                Dim aes = New AesCryptoServiceProvider()
-                aes.Padding = PaddingMode.Zeros
-                aes.Mode = CipherMode.CBC
-                aes.Key = AesKeyBytes(key, 16)
-                aes.IV = aes.Key
-                Dim transform = aes.CreateEncryptor()
-                Dim outBytes As Byte() = transform.TransformFinalBlock(inBytes, 0, inBytes.Length)
-                Return outBytes
+                Using aes = New AesCryptoServiceProvider()
+                    aes.Padding = PaddingMode.Zeros
+                    aes.Mode = CipherMode.CBC
+                    aes.Key = AesKeyBytes(key, 16)
+                    aes.IV = aes.Key
+                    Using transform = aes.CreateEncryptor()
+                        Dim outBytes As Byte() = transform.TransformFinalBlock(inBytes, 0, inBytes.Length)
+                        Return outBytes
+                    End Using
+                End Using
             End Function
         End Class
 
@@ -101,10 +103,11 @@ Partial Public Class Cloud
 
             Public Shared Function Bytes2String(inBytes As Byte(), key As String) As String
                 Dim decryptedBytes As Byte() = AESDecrypt(inBytes, key)
+                If decryptedBytes Is Nothing Then Return Nothing
                 While decryptedBytes.Length > 0 AndAlso decryptedBytes(decryptedBytes.Length - 1) = 0
                     Array.Resize(decryptedBytes, decryptedBytes.Length - 1)
                 End While
-                Dim decryptedString As String = HelpersTerziusPublic.InOut.ByteArrayToString(decryptedBytes, Encoding.ASCII)
+                Dim decryptedString As String = HelpersTerziusPublic.InOut.ByteArrayToString(decryptedBytes, Encoding.UTF8)
                 Return decryptedString
             End Function
 
@@ -113,22 +116,23 @@ Partial Public Class Cloud
             End Function
 
             Private Shared Function AESDecrypt(inBytes As Byte(), key As String) As Byte()
-                Dim aes = New AesCryptoServiceProvider()
-                aes.Padding = PaddingMode.Zeros
-                aes.Mode = CipherMode.CBC
-                aes.Key = AesKeyBytes(key, 16)
-                aes.IV = aes.Key
-                Dim transform = aes.CreateDecryptor()
-                Dim outBytes As Byte() = Nothing
+                Using aes = New AesCryptoServiceProvider()
+                    aes.Padding = PaddingMode.Zeros
+                    aes.Mode = CipherMode.CBC
+                    aes.Key = AesKeyBytes(key, 16)
+                    aes.IV = aes.Key
+                    Using transform = aes.CreateDecryptor()
+                        Dim outBytes As Byte() = Nothing
 
-                Try
-                    outBytes = transform.TransformFinalBlock(inBytes, 0, inBytes.Length)
-                Catch ex As System.Exception
-                    Dim errorText As String = String.Format("[ERROR] - Exception while trying to decrypt{0}{1}", System.Environment.NewLine, ex.Message)
-                    outBytes = System.Text.Encoding.ASCII.GetBytes(errorText)
-                End Try
+                        Try
+                            outBytes = transform.TransformFinalBlock(inBytes, 0, inBytes.Length)
+                        Catch ex As System.Exception
+                            'data that cannot be decrypted gives Nothing
+                        End Try
 
-                Return outBytes
+                        Return outBytes
+                    End Using
+                End Using
 
             End Function
 
