@@ -745,8 +745,6 @@ Public Class dbSync
 
             Dim saltKey As String = pServerLicense.saltKey
             Dim requestServerGUID As String = String.Empty
-            Dim targetServerGUID As String = String.Empty
-            Dim targetServerBaseURL As String = String.Empty
             ' GUID and base URL of each server the change goes to
             Dim targetServers As New List(Of Tuple(Of String, String))
             If pServerLicense.serverType = AutoprovLibs.ServerLicense.Enums.ServerType.Primary Then
@@ -760,8 +758,8 @@ Public Class dbSync
             End If
 
             For Each targetServer In targetServers
-                targetServerGUID = targetServer.Item1
-                targetServerBaseURL = targetServer.Item2
+                Dim targetServerGUID As String = targetServer.Item1
+                Dim targetServerBaseURL As String = targetServer.Item2
                 Try
                     Dim syncRequest As New Sync.SyncRequest
                     syncRequest.RequestType = requestType
