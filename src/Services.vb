@@ -44,14 +44,14 @@ Partial Public Class Cloud
                 'CHECK ENCRYPTION TEST
                 If String.IsNullOrEmpty(request.SchemeGUID) Then
 
-                    Dim xXception = New Cloud.Exception With {
+                    Dim innerException = New Cloud.Exception With {
                         .Code = Cloud.Exception.ExceptionCode.NotSet,
                         .Message = String.Format("ParamSalt is empty for SchemeGUID: ""{0}""", request.SchemeGUID)
                     }
 
                     exceptions.Add(New Cloud.Exception With {
                         .Code = Cloud.Exception.ExceptionCode.Empty_scheme_guid,
-                        .InnerException = xXception
+                        .InnerException = innerException
                     })
 
                     Response_XML(GLOBAL_LOG, exceptions, requestType, New Cloud.IncomingParams.Licensing, Nothing, False, Cloud.Enums.LicenseLevelOfProduct.NotSet)
@@ -74,14 +74,14 @@ Partial Public Class Cloud
                 'MySalt
                 If String.IsNullOrEmpty(strProfileParamSalt) Then
 
-                    Dim xXception = New Cloud.Exception With {
+                    Dim innerException = New Cloud.Exception With {
                         .Code = Cloud.Exception.ExceptionCode.NotSet,
                         .Message = String.Format("ParamSalt is empty for SchemeGUID: ""{0}""", request.SchemeGUID)
                     }
 
                     exceptions.Add(New Cloud.Exception With {
                         .Code = Cloud.Exception.ExceptionCode.param_salt_is_empty_for_profile,
-                        .InnerException = xXception
+                        .InnerException = innerException
                     })
 
                     Response_XML(GLOBAL_LOG, exceptions, requestType, New Cloud.IncomingParams.Licensing, Nothing, False, Cloud.Enums.LicenseLevelOfProduct.NotSet)
@@ -151,11 +151,9 @@ Partial Public Class Cloud
 
             'BEGIN CONTENT SERVICE NORMAL
             '_____________________________________________________________________
-            Dim bGLOBAL_LOG As Boolean = GLOBAL_LOG
-
             responseLicense = Cloud.Tools.InitResponseLicense(requestData)
 
-            Dim responseLicenseActivated As Boolean = False
+            Dim forceShowLicensingWindow As Boolean = False
 
             'Cisco MIAuCSTA pIsCiscoMIAuCSTA
             Dim licenseLevelOfProduct = Cloud.Enums.LicenseLevelOfProduct.NotSet
@@ -204,7 +202,7 @@ Partial Public Class Cloud
                                                                    profile.AprParams,
                                                                    pIsCiscoMIAuCSTA,
                                                                    licenseLevelOfProduct,
-                                                                   responseLicenseActivated)
+                                                                   forceShowLicensingWindow)
                             End If
 
 
@@ -218,7 +216,7 @@ Partial Public Class Cloud
 
                         Case Cloud.Enums.RequestType.CheckLicense, Cloud.Enums.RequestType.CheckLicense_MIAPhone
 
-                            responseLicense = CheckLicense(requestData, profile, pIsCiscoMIAuCSTA, responseLicenseActivated, licenseLevelOfProduct, exceptions)
+                            responseLicense = CheckLicense(requestData, profile, pIsCiscoMIAuCSTA, forceShowLicensingWindow, licenseLevelOfProduct, exceptions)
 
                             AutoprovLibs.v2.Queries.Polling.AddPollRequest(requestData.MachineID, CInt(requestData.LCID), requestData.SchemeGUID, "", False, licenseLevelOfProduct)
 
@@ -227,7 +225,7 @@ Partial Public Class Cloud
             End Select
             '_____________________________________________________________________
 
-            Response_XML(bGLOBAL_LOG, exceptions, requestType, requestData, responseLicense, responseLicenseActivated, licenseLevelOfProduct)
+            Response_XML(GLOBAL_LOG, exceptions, requestType, requestData, responseLicense, forceShowLicensingWindow, licenseLevelOfProduct)
 
         End Sub
 
@@ -256,7 +254,7 @@ Partial Public Class Cloud
 
             Dim activated As Boolean = False
 
-            Dim roParams As New List(Of Structures.LicenseCodeParam)
+            Dim licenseCodeParams As New List(Of Structures.LicenseCodeParam)
 
             If phoneLicenses Is Nothing OrElse phoneLicenses.Count = 0 Then
 
@@ -264,36 +262,36 @@ Partial Public Class Cloud
 
             Else
 
-                Dim otherBackCouldBeUsedohh As Boolean = False
-                Dim SyncBackCouldBeUsed As Boolean = False
+                Dim clearCodeCouldBeUsed As Boolean = False
+                Dim testCodeCouldBeUsed As Boolean = False
 
                 Dim iClearCode = phoneLicenses.Find(Function(x) x.IsTestKey = False)
                 Dim iTestCodes = phoneLicenses.Find(Function(x) x.IsTestKey = True)
 
                 If iClearCode IsNot Nothing AndAlso iClearCode.IsActive AndAlso iClearCode.LicenseCodePhoneIds.Find(Function(x) x.PhoneStatus = Cloud.Response_Licensing.License.Enums.PhoneStatus.Registered) IsNot Nothing Then
-                    otherBackCouldBeUsedohh = True
+                    clearCodeCouldBeUsed = True
                 ElseIf iTestCodes IsNot Nothing AndAlso iTestCodes.IsActive AndAlso iTestCodes.LicenseCodePhoneIds.Find(Function(x) x.PhoneStatus = Cloud.Response_Licensing.License.Enums.PhoneStatus.Registered) IsNot Nothing Then
-                    SyncBackCouldBeUsed = True
+                    testCodeCouldBeUsed = True
                 End If
 
-                If Not otherBackCouldBeUsedohh And Not SyncBackCouldBeUsed Then
+                If Not clearCodeCouldBeUsed And Not testCodeCouldBeUsed Then
                     If iClearCode IsNot Nothing AndAlso iClearCode.IsActive AndAlso iClearCode.LicenseCodePhoneIds.Find(Function(x) x.PhoneStatus = Cloud.Response_Licensing.License.Enums.PhoneStatus.Unregistered) IsNot Nothing Then
-                        otherBackCouldBeUsedohh = True
+                        clearCodeCouldBeUsed = True
                     ElseIf iTestCodes IsNot Nothing AndAlso iTestCodes.IsActive AndAlso iTestCodes.LicenseCodePhoneIds.Find(Function(x) x.PhoneStatus = Cloud.Response_Licensing.License.Enums.PhoneStatus.Unregistered) IsNot Nothing Then
-                        SyncBackCouldBeUsed = True
+                        testCodeCouldBeUsed = True
                     End If
                 End If
 
-                If Not otherBackCouldBeUsedohh And Not SyncBackCouldBeUsed Then
+                If Not clearCodeCouldBeUsed And Not testCodeCouldBeUsed Then
                     If iClearCode IsNot Nothing Then
-                        otherBackCouldBeUsedohh = True
+                        clearCodeCouldBeUsed = True
                     ElseIf iTestCodes IsNot Nothing Then
-                        SyncBackCouldBeUsed = True
+                        testCodeCouldBeUsed = True
                     End If
                 End If
 
 
-                If otherBackCouldBeUsedohh Then
+                If clearCodeCouldBeUsed Then
 
                     With responseLicense
                         .BrandID = iClearCode.BrandID
@@ -312,9 +310,9 @@ Partial Public Class Cloud
                     End With
 
                     activated = True
-                    roParams = iClearCode.LicenseCodeParams
+                    licenseCodeParams = iClearCode.LicenseCodeParams
 
-                ElseIf SyncBackCouldBeUsed Then
+                ElseIf testCodeCouldBeUsed Then
 
                     With responseLicense
                         .BrandID = iTestCodes.BrandID
@@ -334,7 +332,7 @@ Partial Public Class Cloud
                     Cloud.Tools.SetExpiryDays(responseLicense)
 
                     activated = True
-                    roParams = iTestCodes.LicenseCodeParams
+                    licenseCodeParams = iTestCodes.LicenseCodeParams
 
                 End If
 
@@ -342,7 +340,7 @@ Partial Public Class Cloud
                 'NOTE ADD retrieval function for job parameters with registered tag 1
                 If activated Then
 
-                    Dim roParams_FINAL As New List(Of Cloud.Response_Licensing.License.Param)
+                    Dim skipEntries As New List(Of Cloud.Response_Licensing.License.Param)
 
 
                     Dim skiplistParam = params.Find(Function(x) HelpersTerziusPublic.Common.StringsEqual(x.Name, "\skiplist"))
@@ -351,7 +349,7 @@ Partial Public Class Cloud
                         For Each ssk In skiplist
                             Dim sskSplit = Split(ssk, "=")
                             If sskSplit.Length > 1 Then
-                                roParams_FINAL.Add(New Cloud.Response_Licensing.License.Param With {
+                                skipEntries.Add(New Cloud.Response_Licensing.License.Param With {
                                                 .Name = sskSplit(0),
                                                 .Value = sskSplit(1)})
                             End If
@@ -360,9 +358,9 @@ Partial Public Class Cloud
 
                     For Each pp In params.FindAll(Function(x) HelpersTerziusPublic.Common.StringsEqual(x.Name, "\skiplist") = False)
                         Dim xSkip As String = ""
-                        Dim phoneParamException = roParams_FINAL.Find(Function(x) Object.Equals(x.Name, pp.Name))
-                        If phoneParamException IsNot Nothing Then
-                            xSkip = phoneParamException.Value
+                        Dim skipEntry = skipEntries.Find(Function(x) Object.Equals(x.Name, pp.Name))
+                        If skipEntry IsNot Nothing Then
+                            xSkip = skipEntry.Value
                         End If
                         responseLicense.Params.Add(New Cloud.Response_Licensing.License.Param With {
                                             .Name = pp.Name,
@@ -371,9 +369,9 @@ Partial Public Class Cloud
                     Next
 
 
-                    If roParams IsNot Nothing Then
+                    If licenseCodeParams IsNot Nothing Then
 
-                        For Each lp In roParams
+                        For Each lp In licenseCodeParams
 
                             Dim xParam = responseLicense.Params.Find(Function(x) HelpersTerziusPublic.Common.StringsEqual(x.Name, lp.Name))
                             If xParam Is Nothing Then
@@ -462,7 +460,7 @@ Partial Public Class Cloud
 
         Private Shared Function RegisterPhone(requestData As Cloud.IncomingParams.Licensing, isInBasicMode As Boolean, params As List(Of HelpersAutoprov.PhoneParams.AprParam), ByRef exceptions As List(Of Cloud.Exception)) As Cloud.Response_Licensing.License
 
-            Dim pIsCiscoMIAuCSTA As New AutoprovLibs.v3.Cisco
+            Dim pCisco As New AutoprovLibs.v3.Cisco
 
             Dim licenseCode = Queries.PhoneLicensing.GetPhoneLicense(requestData.SchemeGUID, requestData.MachineID, requestData.PrevMachineID, requestData.BrandID, requestData.LicenseKey)
 
@@ -505,7 +503,7 @@ Partial Public Class Cloud
 
             If licenseCode.IsActive = False Then
 
-                If Not pIsCiscoMIAuCSTA.IsCiscoMIAuCSTA(responseLicense.SchemeGUID) Then
+                If Not pCisco.IsCiscoMIAuCSTA(responseLicense.SchemeGUID) Then
 
                     exceptions.Add(New Cloud.Exception With {
                            .Code = Cloud.Exception.ExceptionCode.license_not_active
@@ -521,7 +519,7 @@ Partial Public Class Cloud
 
             If licenseCode.ValidUntil.Year > 1899 AndAlso (licenseCode.ValidUntil.Date < Today) Then
 
-                If Not pIsCiscoMIAuCSTA.IsCiscoMIAuCSTA(responseLicense.SchemeGUID) Then
+                If Not pCisco.IsCiscoMIAuCSTA(responseLicense.SchemeGUID) Then
 
                     exceptions.Add(New Cloud.Exception With {
                            .Code = Cloud.Exception.ExceptionCode.license_exipred
@@ -552,7 +550,7 @@ Partial Public Class Cloud
 
             If lcpids.Count >= licenseCode.LicenseCounter Then
 
-                If Not pIsCiscoMIAuCSTA.IsCiscoMIAuCSTA(responseLicense.SchemeGUID) Then
+                If Not pCisco.IsCiscoMIAuCSTA(responseLicense.SchemeGUID) Then
 
                     exceptions.Add(New Cloud.Exception With {
                            .Code = Cloud.Exception.ExceptionCode.Max_number_of_licenses_reached
@@ -717,10 +715,10 @@ Partial Public Class Cloud
 
             'NOTE THIS IS THE PROBLEM SOLUTION ... STILL DOES NOT HAS THE rowInserted ... of course as it has not been yet inserted
             Dim licenseCode As Structures.LicenseCode
-            Dim LICENSE_DATE_VARIABLE_CHANGED = False
+            Dim licenseSyncTried = False
             Dim xKeysLicense As New AutoprovLibs.v1.KeysLicense.Autoprovisioning
 
-666:
+ReadLicenseCode:
             Dim trialDays As Integer
 
             licenseCode = Queries.PhoneLicensing.GetPhoneLicense(requestData.SchemeGUID, requestData.MachineID, requestData.PrevMachineID, requestData.BrandID, requestData.LicenseKey)
@@ -730,16 +728,16 @@ Partial Public Class Cloud
 
             If String.IsNullOrEmpty(licenseCode.GUID) Then
 
-                If LICENSE_DATE_VARIABLE_CHANGED = False Then
+                If licenseSyncTried = False Then
                     'MEANS THAT REPO FOR SpeedOfSound has license and has not been retrieved
-                    LICENSE_DATE_VARIABLE_CHANGED = True
+                    licenseSyncTried = True
 
                     'UC.236 Speed Of Sound
                     Dim x_Config = AutoprovLibs.v2.Config.GetConfig(False, 0)
-                    Dim x_DebugLevel = 5
+                    Dim x_RequestTimeout = 5
                     Dim xLic As ServerLicense.Lic = CType(Current.Application("AppVarName_License"), ServerLicense.Lic)
 
-                    Dim syncResult = HelpersAutoprov.dbSync.PhoneLicensing.SyncLicenses(xLic, x_Config, x_DebugLevel, HelpersAutoprov.Enums.Sync.RequestType.SendOneLicenseSyncRequest, requestData.LicenseKey)
+                    Dim syncResult = HelpersAutoprov.dbSync.PhoneLicensing.SyncLicenses(xLic, x_Config, x_RequestTimeout, HelpersAutoprov.Enums.Sync.RequestType.SendOneLicenseSyncRequest, requestData.LicenseKey)
                     Dim LicenseNotSynchedOn = syncResult.Count = 0
                     If syncResult.Count > 0 Then LicenseNotSynchedOn = syncResult.Item(0).CountLicenseCodes = 0
 
@@ -759,11 +757,11 @@ Partial Public Class Cloud
 
                             If possibleKeys.Count > 0 Then
 
-                                Dim jj = possibleKeys.Find(Function(x) x.IsTestKey = True)
-                                If jj IsNot Nothing Then
-                                    requestData.LicenseKey = jj.LicenseKey
+                                Dim testKey = possibleKeys.Find(Function(x) x.IsTestKey = True)
+                                If testKey IsNot Nothing Then
+                                    requestData.LicenseKey = testKey.LicenseKey
                                     'GOTO to evit code repetition and dangerous loops
-                                    GoTo 666
+                                    GoTo ReadLicenseCode
                                 Else
                                     noTestkeyFound = True
                                 End If
@@ -792,7 +790,7 @@ Partial Public Class Cloud
                                                            Now, trialUntil, True, "", "", "", "") Then
                                     requestData.LicenseKey = trialLicenseKey
                                     'GOTO to evit code repetition and dangerous loops
-                                    GoTo 666
+                                    GoTo ReadLicenseCode
                                 End If
 
                             End If
@@ -802,7 +800,7 @@ Partial Public Class Cloud
                     Else
                         'phone id have still been found
                         If syncResult.Item(0).CountLicenseCodesPhoneIDs > 0 Then
-                            GoTo 666
+                            GoTo ReadLicenseCode
                         End If
                     End If
                 End If
@@ -819,20 +817,20 @@ Partial Public Class Cloud
 
                 If possibleLicenseCodeFound Then
 
-                    If LICENSE_DATE_VARIABLE_CHANGED = False Then
+                    If licenseSyncTried = False Then
                         'MEANS THAT REPO FOR SpeedOfSound has license and has not been retrieved
-                        LICENSE_DATE_VARIABLE_CHANGED = True
+                        licenseSyncTried = True
 
                         'UC.236 Speed Of Sound
                         Dim x_Config = AutoprovLibs.v2.Config.GetConfig(False, 0)
-                        Dim x_DebugLevel = 10
+                        Dim x_RequestTimeout = 10
                         Dim xLic As ServerLicense.Lic = CType(Current.Application("AppVarName_License"), ServerLicense.Lic)
 
-                        Dim syncResult = HelpersAutoprov.dbSync.PhoneLicensing.SyncLicenses(xLic, x_Config, x_DebugLevel, HelpersAutoprov.Enums.Sync.RequestType.SendOneLicenseSyncRequest, requestData.LicenseKey)
+                        Dim syncResult = HelpersAutoprov.dbSync.PhoneLicensing.SyncLicenses(xLic, x_Config, x_RequestTimeout, HelpersAutoprov.Enums.Sync.RequestType.SendOneLicenseSyncRequest, requestData.LicenseKey)
 
                         If syncResult.Count > 0 Then
                             If syncResult(0).CountLicenseCodes > 0 Or syncResult(0).CountLicenseCodesPhoneIDs > 0 Or syncResult(0).MasterSyncResponse IsNot Nothing Then
-                                GoTo 666
+                                GoTo ReadLicenseCode
                             End If
                         End If
 
@@ -844,12 +842,11 @@ Partial Public Class Cloud
 
                     If licenseCode.LicenseCodePhoneIds.Find(Function(x) x.PhoneStatus = Structures.LicenseCodePhoneId.PhoneStatuses.Registered And x.PhoneId = requestData.MachineID) Is Nothing Then
 
-                        Dim licenseCodePhoneId As String = String.Empty
                         Dim liphId = licenseCode.LicenseCodePhoneIds.Find(Function(x) x.PhoneId = requestData.MachineID)
                         If liphId Is Nothing Then
                             'NOTE HERE USE WEBSERVICE TO HANDLE REQUEST FROM SDK
                             If Queries.PhoneLicensing.RegisterPhone(String.Empty, requestData.LicenseKey, requestData.MachineID, True) = True Then
-                                GoTo 666
+                                GoTo ReadLicenseCode
                             End If
 
                         Else
