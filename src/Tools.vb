@@ -4,7 +4,6 @@ Imports System.Web.HttpContext
 Imports System.Text
 Imports System.Xml
 Imports System.Web
-Imports ServerLicense.Lic
 
 
 Imports AutoprovLibs.v2.libParams.Structures
@@ -73,22 +72,22 @@ Partial Public Class Cloud
             Dim profile As AutoprovLibs.v2.Structures.AutoprovProfile = HelpersAutoprov.Profiles.GetProfile(schemeGUID)
 
             If profile Is Nothing Then
-                Dim xXceptionInnver As New Cloud.Exception With {
+                Dim innerException As New Cloud.Exception With {
                     .Code = Cloud.Exception.ExceptionCode.NotSet,
                     .Message = String.Format("Please evaluate scheme id transmitted, id: ""{0}""", schemeGUID)
                 }
                 exceptions.Add(New Cloud.Exception With {
                     .Code = Cloud.Exception.ExceptionCode.Scheme_not_found_in_profiles_list__reload_profiles,
-                    .InnerException = xXceptionInnver
+                    .InnerException = innerException
                 })
             ElseIf profile.Scheme.GUID = "" Then
-                Dim xXceptionInnver As New Cloud.Exception With {
+                Dim innerException As New Cloud.Exception With {
                     .Code = Cloud.Exception.ExceptionCode.NotSet,
                     .Message = String.Format("Please evaluate scheme id transmitted, id: ""{0}""", schemeGUID)
                 }
                 exceptions.Add(New Cloud.Exception With {
                     .Code = Cloud.Exception.ExceptionCode.Scheme_not_found_in_db,
-                    .InnerException = xXceptionInnver
+                    .InnerException = innerException
                 })
             ElseIf Not profile.Scheme.active Then
                 exceptions.Add(New Cloud.Exception With {
@@ -168,7 +167,6 @@ Partial Public Class Cloud
 
         Shared Function GetSDKFunctionality(schemeParams As AutoprovLibs.v2.libParams, isInDemoMode As Boolean, isInBasicMode As Boolean) As String
 
-            Dim iReturnMB As String
             Dim iReturn As UInt64 = 0
 
             Dim enabled = schemeParams.ParamValueIsTrue("\CompilerValue\MiaSDK\enabled")
@@ -197,8 +195,7 @@ Partial Public Class Cloud
                             If isInDemoMode Then
 
                                 If schemeParams.ParamValueIsTrue(paramName) Then
-                                    Dim bitPattern As String = item.BitPattern
-                                    iReturn += System.Convert.ToUInt64(bitPattern, 16)
+                                    iReturn += System.Convert.ToUInt64(item.BitPattern, 16)
                                 End If
 
                             End If
@@ -206,8 +203,7 @@ Partial Public Class Cloud
                         Else
 
                             If schemeParams.ParamValueIsTrue(paramName) Then
-                                Dim bitPattern As String = item.BitPattern
-                                iReturn += System.Convert.ToUInt64(bitPattern, 16)
+                                iReturn += System.Convert.ToUInt64(item.BitPattern, 16)
                             End If
 
                         End If
@@ -222,15 +218,14 @@ Partial Public Class Cloud
                     Dim MaxProxiesParam As String = schemeParams.GetParamValue("\CompilerValue\MiaSDK\MaxProxies")
                     Dim MaxProxies As Integer = 0
                     Integer.TryParse(MaxProxiesParam, MaxProxies)
-                    MaxProxies = System.Convert.ToUInt64((MaxProxies << 8).ToString("x16"), 16) '256
+                    MaxProxies = MaxProxies << 8 '256
                     iReturn += MaxProxies
 
                 End If
 
             End If
 
-            iReturnMB = String.Format("0x{0}", iReturn.ToString("x16"))
-            Return iReturnMB
+            Return String.Format("0x{0}", iReturn.ToString("x16"))
 
         End Function
 
@@ -256,10 +251,10 @@ Partial Public Class Cloud
                 If requestData IsNot Nothing Then
                     Dim logString As New StringBuilder
                     For Each prt In GetType(Cloud.IncomingParams.Licensing).GetProperties().ToList()
-                        Dim vvv1 = prt.GetValue(requestData)
-                        If TypeOf (vvv1) Is String AndAlso Not String.IsNullOrEmpty(vvv1) Then
-                            If vvv1.Length > 300 Then vvv1 = vvv1.Substring(0, 299) & "........"
-                            logString.AppendFormat("{0}: {1}", prt.Name, vvv1)
+                        Dim value = prt.GetValue(requestData)
+                        If TypeOf (value) Is String AndAlso Not String.IsNullOrEmpty(value) Then
+                            If value.Length > 300 Then value = value.Substring(0, 299) & "........"
+                            logString.AppendFormat("{0}: {1}", prt.Name, value)
                             logString.AppendLine()
                         End If
                     Next
@@ -338,9 +333,9 @@ Partial Public Class Cloud
 
                 Dim iActivated As Integer = IIf((license.Deleted = False And license.IsActive = True And licCheckSuccess = True And license.Registered), 1, 0)
 
-                Dim pIsCiscoMIAuCSTA As New AutoprovLibs.v3.Cisco
+                Dim pCisco As New AutoprovLibs.v3.Cisco
                 If Not String.IsNullOrEmpty(license.SchemeGUID) Then
-                    If Not pIsCiscoMIAuCSTA.IsCiscoMIAuCSTA(license.SchemeGUID) Then
+                    If Not pCisco.IsCiscoMIAuCSTA(license.SchemeGUID) Then
                         If Not license.Registered Then
                             license.IsActive = False
                             license.IsTrial = False
@@ -374,7 +369,7 @@ Partial Public Class Cloud
                     '14.03.2022 MOVED HERE FROM RESPONSE (REDUCE LOAD SENT TO DEVICE)
                     If Not String.IsNullOrEmpty(requestData.SchemeGUID) Then
 
-                        If pIsCiscoMIAuCSTA.IsCiscoMIAuCSTA(requestData.SchemeGUID) Then
+                        If pCisco.IsCiscoMIAuCSTA(requestData.SchemeGUID) Then
 
                             'If LicenseKey is not found in TblACSCheckShowLicensingWindow for SchemeGUID and MachineID then
                             'maybe this call "CheckLicense" this request is very very old ...
@@ -506,10 +501,10 @@ Partial Public Class Cloud
             Dim FlexiblePayLoadTableCollection As New List(Of HelpersTerziusPublic.XML.XmlBuilder.XmlNodeAttribute)
 
             Dim SQLText As String = String.Empty
-            Dim EnryptedProvisioningData As String = String.Empty
+            Dim encryptedProvisioningData As String = String.Empty
             If autoConfigParamsAreXmlFormatted Then
                 If responseData.Autoconfig.Params.Count > 0 Then
-                    EnryptedProvisioningData = AESCrypto.Encryption.String2String(responseData.Autoconfig.Params(0).Value, AES_Encryption_SDK_INTERN_KEY)
+                    encryptedProvisioningData = AESCrypto.Encryption.String2String(responseData.Autoconfig.Params(0).Value, AES_Encryption_SDK_INTERN_KEY)
                 End If
             Else
 
@@ -573,20 +568,18 @@ Partial Public Class Cloud
                 Dim paramLicenseKey = xml.SelectSingleNode("/root/license")
                 If paramLicenseKey IsNot Nothing Then
                     If paramLicenseKey.SelectSingleNode("param[@name='LicenseKey']") Is Nothing Then
-                        Dim litasAttribs As New List(Of HelpersTerziusPublic.XML.XmlBuilder.XmlNodeAttribute)
-                        litasAttribs.Add(New HelpersTerziusPublic.XML.XmlBuilder.XmlNodeAttribute("name", "LicenseKey"))
-                        litasAttribs.Add(New HelpersTerziusPublic.XML.XmlBuilder.XmlNodeAttribute("value", String.Empty))
-                        HelpersTerziusPublic.XML.XmlBuilder.XmlAppendNode(xml, xml.SelectSingleNode("/root/license"), "param", litasAttribs, String.Empty)
+                        Dim nodeAttributes As New List(Of HelpersTerziusPublic.XML.XmlBuilder.XmlNodeAttribute)
+                        nodeAttributes.Add(New HelpersTerziusPublic.XML.XmlBuilder.XmlNodeAttribute("name", "LicenseKey"))
+                        nodeAttributes.Add(New HelpersTerziusPublic.XML.XmlBuilder.XmlNodeAttribute("value", String.Empty))
+                        HelpersTerziusPublic.XML.XmlBuilder.XmlAppendNode(xml, xml.SelectSingleNode("/root/license"), "param", nodeAttributes, String.Empty)
                     End If
                     If paramLicenseKey.SelectSingleNode("param[@name='CustomerNumber']") Is Nothing Then
-                        Dim litasAttribs As New List(Of HelpersTerziusPublic.XML.XmlBuilder.XmlNodeAttribute)
-                        litasAttribs.Add(New HelpersTerziusPublic.XML.XmlBuilder.XmlNodeAttribute("name", "CustomerNumber"))
-                        litasAttribs.Add(New HelpersTerziusPublic.XML.XmlBuilder.XmlNodeAttribute("value", String.Empty))
-                        HelpersTerziusPublic.XML.XmlBuilder.XmlAppendNode(xml, xml.SelectSingleNode("/root/license"), "param", litasAttribs, String.Empty)
+                        Dim nodeAttributes As New List(Of HelpersTerziusPublic.XML.XmlBuilder.XmlNodeAttribute)
+                        nodeAttributes.Add(New HelpersTerziusPublic.XML.XmlBuilder.XmlNodeAttribute("name", "CustomerNumber"))
+                        nodeAttributes.Add(New HelpersTerziusPublic.XML.XmlBuilder.XmlNodeAttribute("value", String.Empty))
+                        HelpersTerziusPublic.XML.XmlBuilder.XmlAppendNode(xml, xml.SelectSingleNode("/root/license"), "param", nodeAttributes, String.Empty)
                     End If
                 End If
-
-                xml.SelectSingleNode("/")
 
                 If Not String.IsNullOrEmpty(SQLText) Then
                     HelpersTerziusPublic.XML.XmlBuilder.XmlAppendNode(xml,
@@ -596,11 +589,11 @@ Partial Public Class Cloud
 
                 If GLOBAL_LOG Then
 
-                    Dim EnryptedProvisioningLOG As New StringBuilder
-                    EnryptedProvisioningLOG.AppendLine(String.Format("Is SIPACCOUNT: {0}", sipAccount IsNot Nothing))
-                    EnryptedProvisioningLOG.AppendLine(String.Format("Is LICENSE: {0}", license IsNot Nothing))
-                    EnryptedProvisioningLOG.AppendLine(String.Format("Is AUTOCONFIG: {0}", autoConfig IsNot Nothing))
-                    EnryptedProvisioningLOG.AppendLine(String.Format("Is POLLIGN: {0}", polling IsNot Nothing))
+                    Dim encryptedProvisioningLog As New StringBuilder
+                    encryptedProvisioningLog.AppendLine(String.Format("Is SIPACCOUNT: {0}", sipAccount IsNot Nothing))
+                    encryptedProvisioningLog.AppendLine(String.Format("Is LICENSE: {0}", license IsNot Nothing))
+                    encryptedProvisioningLog.AppendLine(String.Format("Is AUTOCONFIG: {0}", autoConfig IsNot Nothing))
+                    encryptedProvisioningLog.AppendLine(String.Format("Is POLLIGN: {0}", polling IsNot Nothing))
 
                     Dim xmlLogText As New XmlDocument
                     xmlLogText.InnerXml = xml.InnerXml
@@ -612,13 +605,13 @@ Partial Public Class Cloud
 
                     End Try
 
-                    EnryptedProvisioningLOG.AppendLine(HelpersTerziusPublic.XML.Converts.IndentXML(xmlLogText))
-                    HelpersAutoprov.Log.Global(New System.Exception(EnryptedProvisioningLOG.ToString), "Global_BeginRequest")
+                    encryptedProvisioningLog.AppendLine(HelpersTerziusPublic.XML.Converts.IndentXML(xmlLogText))
+                    HelpersAutoprov.Log.Global(New System.Exception(encryptedProvisioningLog.ToString), "Global_BeginRequest")
 
                 End If
 
                 Dim xmlBytes As Byte() = HelpersTerziusPublic.XML.Converts.XmlDocToBytes(xml)
-                EnryptedProvisioningData = Cloud.AESCrypto.Encryption.Bytes2String(xmlBytes, AES_Encryption_SDK_INTERN_KEY)
+                encryptedProvisioningData = Cloud.AESCrypto.Encryption.Bytes2String(xmlBytes, AES_Encryption_SDK_INTERN_KEY)
 
             End If
 
@@ -626,7 +619,7 @@ Partial Public Class Cloud
                 .Provisioning = New Sandbox.MiaProvisioing.Structures.ResponseXML.RootProvisioning.c_Provisioning With {
                        .Exceptions = responseExceptions,
                        .SipSccounts = responseSipAccounts,
-                       .EncryptedProvisioningData = EnryptedProvisioningData
+                       .EncryptedProvisioningData = encryptedProvisioningData
                 }
             }
 
@@ -656,7 +649,7 @@ Partial Public Class Cloud
                 oReturn = HelpersTerziusPublic.XML.Converts.XmlDocToString(xdoc)
 
             ElseIf outputFormat = Enums.XmlOutputFormat.EncryptedString Then
-                oReturn = EnryptedProvisioningData
+                oReturn = encryptedProvisioningData
 
             End If
 
