@@ -1,7 +1,6 @@
 Imports AutoprovLibs.v2017
 Imports System.IO
 Imports AutoprovLibs
-Imports AutoprovLibs.PhoneLicensingStructures
 Imports AutoprovLibs.ServerLicense
 Imports AutoprovLibs.v2.Structures
 Imports HelpersTerziusPublic
@@ -12,7 +11,7 @@ Public Class dbSync
     ''' This writes sync failures to a time-stamped text file.
     ''' </summary>
     Friend Class Log
-        Friend Shared Sub WriteSyncErrorLog(config As v2.Structures.Config, exep As Exception)
+        Friend Shared Sub WriteSyncErrorLog(config As v2.Structures.Config, ex As Exception)
 
             ' This folder is used whenever config is Nothing, which is how every caller in this
             ' class calls it.
@@ -29,9 +28,9 @@ Public Class dbSync
 
             ' This walks the InnerException chain, writing the outermost message first, one per
             ' line.
-            While Not exep Is Nothing
-                sb.AppendLine(exep.Message)
-                exep = exep.InnerException
+            While Not ex Is Nothing
+                sb.AppendLine(ex.Message)
+                ex = ex.InnerException
             End While
 
             ' The folder is created on demand, so the first error logged in a new location still
@@ -67,11 +66,10 @@ Public Class dbSync
         ''' no partner. A primary gets one result, and a fallback gets one result per enabled
         ''' primary.
         ''' </summary>
-        Public Shared Function SyncLicenses(pServerLLicense As AutoprovLibs.ServerLicense.Lic, config As v2.Structures.Config, requestTimeout As Integer, requestType As Enums.Sync.RequestType, licenseKey As String) As List(Of Sync.SyncResult)
+        Public Shared Function SyncLicenses(pServerLicense As AutoprovLibs.ServerLicense.Lic, config As v2.Structures.Config, requestTimeout As Integer, requestType As Enums.Sync.RequestType, licenseKey As String) As List(Of Sync.SyncResult)
             Dim results As New List(Of Sync.SyncResult)
 
-            Dim HaveSyncServer As Boolean = dbSync.PhoneLicensing.HaveSyncServer(pServerLLicense)
-            If HaveSyncServer = False Then
+            If dbSync.PhoneLicensing.HaveSyncServer(pServerLicense) = False Then
                 Return results
             End If
 
@@ -92,21 +90,21 @@ Public Class dbSync
             End If
 
             Dim syncResult As v2.Structures.Sync.SyncResult
-            If pServerLLicense.serverType = AutoprovLibs.ServerLicense.Enums.ServerType.Primary Then
-                syncResult = dbSync.PhoneLicensing.SendSyncRequest(config, requestTimeout, pServerLLicense.Licensing.UseInternRequest, pServerLLicense.serverGUID, pServerLLicense.fallbackServerGUID, requestType, fromDate, licenseKey, pServerLLicense.saltKey, pServerLLicense.fallbackAutoprovURL)
+            If pServerLicense.serverType = AutoprovLibs.ServerLicense.Enums.ServerType.Primary Then
+                syncResult = dbSync.PhoneLicensing.SendSyncRequest(config, requestTimeout, pServerLicense.Licensing.UseInternRequest, pServerLicense.serverGUID, pServerLicense.fallbackServerGUID, requestType, fromDate, licenseKey, pServerLicense.saltKey, pServerLicense.fallbackAutoprovURL)
                 ' The requester and target are recorded after the call, so even a failed request
                 ' shows which server pair it concerned.
-                syncResult.RequesterServer = New v2.Structures.Sync.SyncResult.Server With {.GUID = pServerLLicense.serverGUID, .URI = pServerLLicense.autoprovURL}
-                syncResult.TargetServer = New v2.Structures.Sync.SyncResult.Server With {.GUID = pServerLLicense.fallbackServerGUID, .Description = pServerLLicense.fallbackDescription, .URI = pServerLLicense.fallbackAutoprovURL}
+                syncResult.RequesterServer = New v2.Structures.Sync.SyncResult.Server With {.GUID = pServerLicense.serverGUID, .URI = pServerLicense.autoprovURL}
+                syncResult.TargetServer = New v2.Structures.Sync.SyncResult.Server With {.GUID = pServerLicense.fallbackServerGUID, .Description = pServerLicense.fallbackDescription, .URI = pServerLicense.fallbackAutoprovURL}
 
                 results.Add(syncResult)
-            ElseIf pServerLLicense.serverType = AutoprovLibs.ServerLicense.Enums.ServerType.Fallback Then
+            ElseIf pServerLicense.serverType = AutoprovLibs.ServerLicense.Enums.ServerType.Fallback Then
 
                 ' Only enabled primaries are contacted, one request each in list order, and the
                 ' results follow that order.
-                For Each server As LicPrimaryServer In pServerLLicense.PrimaryServers.FindAll(Function(x) x.Enabled = True)
-                    syncResult = dbSync.PhoneLicensing.SendSyncRequest(config, requestTimeout, pServerLLicense.Licensing.UseInternRequest, pServerLLicense.serverGUID, server.ServerGUID, requestType, fromDate, licenseKey, pServerLLicense.saltKey, server.AutoprovURL)
-                    syncResult.RequesterServer = New v2.Structures.Sync.SyncResult.Server With {.GUID = pServerLLicense.serverGUID, .URI = pServerLLicense.autoprovURL}
+                For Each server As LicPrimaryServer In pServerLicense.PrimaryServers.FindAll(Function(x) x.Enabled = True)
+                    syncResult = dbSync.PhoneLicensing.SendSyncRequest(config, requestTimeout, pServerLicense.Licensing.UseInternRequest, pServerLicense.serverGUID, server.ServerGUID, requestType, fromDate, licenseKey, pServerLicense.saltKey, server.AutoprovURL)
+                    syncResult.RequesterServer = New v2.Structures.Sync.SyncResult.Server With {.GUID = pServerLicense.serverGUID, .URI = pServerLicense.autoprovURL}
                     syncResult.TargetServer = New v2.Structures.Sync.SyncResult.Server With {.GUID = server.ServerGUID, .Description = server.Description, .URI = server.AutoprovURL}
 
                     results.Add(syncResult)
@@ -370,9 +368,8 @@ Public Class dbSync
                     myOutputStream.Flush()
                 End Using
 
-                Dim timeStampLastRunUpdate As DateTime = Now
                 Dim wres As System.Net.WebResponse = Nothing
-                Dim response2 As Byte() = Nothing
+                Dim response As Byte() = Nothing
 
                 Try
                     wres = wreq.GetResponse()
@@ -385,15 +382,15 @@ Public Class dbSync
                         Dim myResponseStream As System.IO.Stream = wres.GetResponseStream()
                         Dim myReader As New System.IO.BinaryReader(myResponseStream)
                         Dim myLength As Integer = Convert.ToInt32(wres.ContentLength)
-                        response2 = myReader.ReadBytes(myLength)
+                        response = myReader.ReadBytes(myLength)
                         myReader.Close()
                         myResponseStream.Close()
                     End Using
                 End If
                 ' When the target reports no errors there is nothing more to store, so success
                 ' leaves result.Errors empty.
-                If Not response2 Is Nothing AndAlso response2.Length > 0 Then
-                    Dim syncResponse As Sync.SyncResponse = HelpersTerziusPublic.Data.DeserializeObject(Of Sync.SyncResponse)(response2, True, saltKey)
+                If Not response Is Nothing AndAlso response.Length > 0 Then
+                    Dim syncResponse As Sync.SyncResponse = HelpersTerziusPublic.Data.DeserializeObject(Of Sync.SyncResponse)(response, True, saltKey)
                     If syncResponse Is Nothing Then
                         result.Errors.Add(New Sync.Error(Sync.ErrorType.Sync_response_is_null, ""))
                     ElseIf syncResponse.Errors.Count > 0 Then
@@ -502,9 +499,8 @@ Public Class dbSync
                     myOutputStream.Flush()
                 End Using
 
-                Dim timeStampLastRunUpdate As DateTime = Now
                 Dim wres As System.Net.WebResponse = Nothing
-                Dim response2 As Byte() = Nothing
+                Dim response As Byte() = Nothing
 
                 Try
                     wres = wreq.GetResponse()
@@ -517,13 +513,13 @@ Public Class dbSync
                         Dim myResponseStream As System.IO.Stream = wres.GetResponseStream()
                         Dim myReader As New System.IO.BinaryReader(myResponseStream)
                         Dim myLength As Integer = Convert.ToInt32(wres.ContentLength)
-                        response2 = myReader.ReadBytes(myLength)
+                        response = myReader.ReadBytes(myLength)
                         myReader.Close()
                         myResponseStream.Close()
                     End Using
                 End If
-                If Not response2 Is Nothing AndAlso response2.Length > 0 Then
-                    Dim syncResponse As Sync.SyncResponse = HelpersTerziusPublic.Data.DeserializeObject(Of Sync.SyncResponse)(response2, True, saltKey)
+                If Not response Is Nothing AndAlso response.Length > 0 Then
+                    Dim syncResponse As Sync.SyncResponse = HelpersTerziusPublic.Data.DeserializeObject(Of Sync.SyncResponse)(response, True, saltKey)
                     If syncResponse Is Nothing Then
                         result.Errors.Add(New Sync.Error(Sync.ErrorType.Sync_response_is_null, ""))
                     ElseIf syncResponse.Errors.Count > 0 Then
@@ -637,7 +633,6 @@ Public Class dbSync
                 myOutputStream.Flush()
             End Using
 
-            Dim timeStampLastRunUpdate As DateTime = Now
             Dim response As Byte() = Nothing
             Dim wres As System.Net.WebResponse = Nothing
 
@@ -668,8 +663,6 @@ Public Class dbSync
         ''' </summary>
         Private Shared Sub CheckSyncRequest(pServerLicense As AutoprovLibs.ServerLicense.Lic, inputStream As IO.Stream, contentLength As Integer, allowedRequestTypes As List(Of Enums.Sync.RequestType), ByRef syncResponseError As Sync.Error, ByRef syncRequest As Sync.SyncRequest)
 
-            Dim result As New Sync.SyncResponse
-
             If pServerLicense Is Nothing Then
                 syncResponseError = New Sync.Error(Sync.ErrorType.Server_license_could_not_be_loaded, "")
                 Exit Sub
@@ -692,7 +685,6 @@ Public Class dbSync
                 Exit Sub
             End Try
 
-            result.ResponseServer = pServerLicense.serverGUID
             ' Deserialization is not inside a Try here, so a bad payload throws to the caller.
             syncRequest = HelpersTerziusPublic.Data.DeserializeObject(Of Sync.SyncRequest)(requestData, True, pServerLicense.saltKey)
 
@@ -716,15 +708,15 @@ Public Class dbSync
                     End If
                 End If
 
-                Dim requestTypeAllowd As Boolean = False
+                Dim requestTypeAllowed As Boolean = False
                 ' If the allowed list is empty, every request type is rejected.
                 For Each allowedType As Enums.Sync.RequestType In allowedRequestTypes
                     If allowedType = syncRequest.RequestType Then
-                        requestTypeAllowd = True
+                        requestTypeAllowed = True
                         Exit For
                     End If
                 Next
-                If Not requestTypeAllowd Then
+                If Not requestTypeAllowed Then
                     syncResponseError = New Sync.Error(Sync.ErrorType.Wrong_request_type, "")
                     Exit Sub
                 End If
@@ -738,8 +730,7 @@ Public Class dbSync
         Public Shared Function SendSyncPushOneLicenseOrPhoneID(pServerLicense As AutoprovLibs.ServerLicense.Lic, config As v2.Structures.Config, requestTimeout As Integer, pushObject As Sync.SyncRequest.clsPushObject, requestType As Enums.Sync.RequestType) As Sync.SyncResult
             Dim result As New Sync.SyncResult
 
-            Dim hasSyncServer As Boolean = dbSync.PhoneLicensing.HaveSyncServer(pServerLicense)
-            If hasSyncServer = False Then
+            If dbSync.PhoneLicensing.HaveSyncServer(pServerLicense) = False Then
                 Return result
             End If
 
