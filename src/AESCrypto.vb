@@ -84,8 +84,7 @@ Partial Public Class Cloud
                     aes.Key = AesKeyBytes(key, 16)
                     aes.IV = aes.Key
                     Using transform = aes.CreateEncryptor()
-                        Dim outBytes As Byte() = transform.TransformFinalBlock(inBytes, 0, inBytes.Length)
-                        Return outBytes
+                        Return transform.TransformFinalBlock(inBytes, 0, inBytes.Length)
                     End Using
                 End Using
             End Function
@@ -107,8 +106,7 @@ Partial Public Class Cloud
                 While decryptedBytes.Length > 0 AndAlso decryptedBytes(decryptedBytes.Length - 1) = 0
                     Array.Resize(decryptedBytes, decryptedBytes.Length - 1)
                 End While
-                Dim decryptedString As String = HelpersTerziusPublic.InOut.ByteArrayToString(decryptedBytes, Encoding.UTF8)
-                Return decryptedString
+                Return HelpersTerziusPublic.InOut.ByteArrayToString(decryptedBytes, Encoding.UTF8)
             End Function
 
             Public Shared Function String2String(inString As String, key As String) As String

@@ -4,7 +4,7 @@ Partial Public Class Cloud
 
     Public Class Testing
 
-        Public Shared Function CreateUri_License(SchemeGUID As String, BrandID As String, PartnerID As String, MachineID As String, PrevMachinaID As String, LangCode As String, LicenseKey As String, CustomerNumber As String, SDKIsInDemoMode As Boolean, SoftwareVersion As String, BuildNumber As String, LocalPCUsername As String, parentWindowIsSettingEditor As Boolean) As String
+        Public Shared Function CreateUri_License(SchemeGUID As String, BrandID As String, PartnerID As String, MachineID As String, PrevMachineID As String, LangCode As String, LicenseKey As String, CustomerNumber As String, SDKIsInDemoMode As Boolean, SoftwareVersion As String, BuildNumber As String, LocalPCUsername As String, parentWindowIsSettingEditor As Boolean) As String
 
             Dim uriParams As New ArrayList
             Dim data As String
@@ -16,7 +16,7 @@ Partial Public Class Cloud
                 .Add("BrandID=" & System.Web.HttpUtility.UrlEncode(BrandID))
                 .Add("PartnerID=" & System.Web.HttpUtility.UrlEncode(PartnerID))
                 .Add("MachineID=" & System.Web.HttpUtility.UrlEncode(MachineID))
-                .Add("PrevMachineID=" & System.Web.HttpUtility.UrlEncode(PrevMachinaID))
+                .Add("PrevMachineID=" & System.Web.HttpUtility.UrlEncode(PrevMachineID))
                 .Add("LangCode=" & System.Web.HttpUtility.UrlEncode(LangCode))
                 .Add("LicenseKey=" & System.Web.HttpUtility.UrlEncode(LicenseKey))
                 .Add("CustomerNumber=" & System.Web.HttpUtility.UrlEncode(CustomerNumber))
@@ -33,13 +33,13 @@ Partial Public Class Cloud
 
             uri = New StringBuilder
             uri.Append("http://localhost/Autoprov2016/Interface/licensing/devMia/license.aspx")
-            uri.AppendFormat("?requ={0}", 12051)
+            uri.AppendFormat("?requ={0:D}", Enums.RequestType.FormLicensing)
             uri.AppendFormat("&data={0}", data)
             Return uri.ToString()
 
         End Function
 
-        Public Shared Function CreateUri_Polling(schemeGUID As String, MachineID As String, PrevMachinaID As String, LangCode As String, AccountGUID As String, LicenseKey As String, AppVersion As String, EncryptResponse As Boolean, ACSUsername As String, ACSPassword As String, IsDemo As Boolean) As String
+        Public Shared Function CreateUri_Polling(schemeGUID As String, MachineID As String, PrevMachineID As String, LangCode As String, AccountGUID As String, LicenseKey As String, AppVersion As String, EncryptResponse As Boolean, ACSUsername As String, ACSPassword As String, IsDemo As Boolean) As String
 
             Dim uriParams As New ArrayList
             Dim data As String
@@ -48,7 +48,7 @@ Partial Public Class Cloud
             With uriParams
                 .Add("SchemeGUID=" & System.Web.HttpUtility.UrlEncode(schemeGUID))
                 .Add("MachineID=" & System.Web.HttpUtility.UrlEncode(MachineID))
-                .Add("PrevMachineID=" & System.Web.HttpUtility.UrlEncode(PrevMachinaID))
+                .Add("PrevMachineID=" & System.Web.HttpUtility.UrlEncode(PrevMachineID))
                 .Add("LangCode=" & System.Web.HttpUtility.UrlEncode(LangCode))
                 .Add("AccountGUID=" & System.Web.HttpUtility.UrlEncode(AccountGUID))
                 .Add("LicenseKey=" & System.Web.HttpUtility.UrlEncode(LicenseKey))
@@ -65,7 +65,7 @@ Partial Public Class Cloud
 
             uri = New StringBuilder
             uri.Append("http://localhost/Autoprov2016/Interface/poll.aspx")
-            uri.AppendFormat("?requ={0}", 23777)
+            uri.AppendFormat("?requ={0:D}", Enums.RequestType.Polling)
             uri.AppendFormat("&schemeguid={0}", schemeGUID)
             uri.AppendFormat("&data={0}", data)
             Return uri.ToString()
